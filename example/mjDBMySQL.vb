@@ -87,7 +87,12 @@ Public Class mjDBMySQL
     End Function
 
     Public Overrides Function GetSchema_Indexes(ByVal sTableName As String) As DataTable
-        Return m_Conn.GetSchema("Indexes", New String() {Nothing, m_Conn.Database, sTableName})
+        ' MySql.Data's "Indexes" collection fails on MariaDB's SHOW INDEX, so read information_schema.
+        Dim da As DbDataAdapter = CreateDataAdapter("SELECT * FROM information_schema.STATISTICS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = @table")
+        da.SelectCommand.Parameters.Add(CreateDbParameter("@table", sTableName))
+        Dim dt As New DataTable()
+        da.Fill(dt)
+        Return dt
     End Function
 
     Public Overrides Function CnvSQLData(ByVal sData As String) As String
