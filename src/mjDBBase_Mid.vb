@@ -45,6 +45,7 @@ Partial Public MustInherit Class mjDBBase
         Finally
             cmd.Dispose()
         End Try
+        Return ""
     End Function
 
 
@@ -91,11 +92,12 @@ Partial Public MustInherit Class mjDBBase
                     System.Threading.Thread.Sleep(1000)
                 Loop
             Else
-                Return cmd.ExecuteNonQuery()
+                Return -1
             End If
         Finally
             cmd.Dispose()
         End Try
+        Return -1
 
     End Function
 
@@ -121,7 +123,7 @@ Partial Public MustInherit Class mjDBBase
                     System.Threading.Thread.Sleep(1000)
                 Loop
             Else
-                Return dt
+                Return Nothing
             End If
 
         End Try
@@ -167,7 +169,7 @@ Partial Public MustInherit Class mjDBBase
         End If
 
         cmd.CommandText = sSQL
-        If KeepDbConn() = False Then Return 0
+        If KeepDbConn() = False Then Return -1
 
         Try
             objVal = cmd.ExecuteScalar()
@@ -188,12 +190,13 @@ Partial Public MustInherit Class mjDBBase
                     System.Threading.Thread.Sleep(1000)
                 Loop
             Else
-                Return CInt(objVal)
+                Return -1
             End If
 
         Finally
             cmd.Dispose()
         End Try
+        Return -1
 
     End Function
 
@@ -236,16 +239,12 @@ Partial Public MustInherit Class mjDBBase
                     System.Threading.Thread.Sleep(1000)
                 Loop
             Else
-                If limitNum = -1 OrElse CInt(objVal) < limitNum Then
-                    Return CInt(objVal) + 1
-                Else
-                    MessageBox.Show("등록건수가 한계를 초과하였습니다. (" + sTBL + "." + sField + ")")
-                    Return -1
-                End If
+                Return -1
             End If
         Finally
             cmd.Dispose()
         End Try
+        Return -1
 
     End Function
 
@@ -288,6 +287,7 @@ Partial Public MustInherit Class mjDBBase
         Finally
             cmd.Dispose()
         End Try
+        Return ""
 
     End Function
 
@@ -335,7 +335,7 @@ Partial Public MustInherit Class mjDBBase
             sSQL += " AND " + sAddWhere
         End If
 
-        If GetRowCount(tblName, sSQL) > 0 Then
+        If GetRowCount(tblName, sSQL) <> 0 Then
             If showMsg Then
                 If sTitle <> "" Then
                     MessageBox.Show("해당 데이터가 「" + sTitle + "」에서 사용중이기 때문에 삭제할 수 없습니다.")

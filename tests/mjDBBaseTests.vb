@@ -39,6 +39,7 @@ Public Class mjDBBaseTests
     ' Runs the job on a thread of its own whose timer closes each MessageBox; returns their captions.
     Private Function Boxes(ByVal job As Action) As List(Of String)
         Dim captions As New List(Of String)
+        Dim err As Exception = Nothing
         Dim worker As New Thread(
             Sub()
                 Dim closer As New Windows.Forms.Timer() With {.Interval = 300}
@@ -49,12 +50,17 @@ Public Class mjDBBaseTests
                                             Next
                                         End Sub
                 closer.Start()
-                job()
+                Try
+                    job()
+                Catch ex As Exception
+                    err = ex
+                End Try
                 closer.Stop()
             End Sub)
         worker.IsBackground = True
         worker.Start()
         Assert.True(worker.Join(60000), "the job did not return")
+        Assert.Null(err)
         Return captions
     End Function
 
@@ -82,6 +88,9 @@ Public Class mjDBBaseTests
         Assert.Equal(1, db.ExecuteNonQuery("UPDATE t02 SET name = 'c' WHERE seq = 2"))
         Assert.Equal("c", db.ExecuteScalar("SELECT name FROM t02 WHERE seq = 2"))
         Assert.Equal("", db.ExecuteScalar("SELECT name FROM t02 WHERE seq = 9"))
+        Dim result As Integer = 0
+        Assert.Equal({"ExecuteNonQuery Error"}, Boxes(Sub() result = db.ExecuteNonQuery("INSERT INTO t02 (nosuch) VALUES (1)")))
+        Assert.Equal(-1, result)
     End Sub
 
     <Fact>
@@ -129,6 +138,9 @@ Public Class mjDBBaseTests
         Dim result As Integer = 0
         Assert.Equal({""}, Boxes(Sub() result = db.GetNextSeq("t06", "seq", "", 7)))
         Assert.Equal(-1, result)
+        result = 0
+        Assert.Equal({"GetNextSeq Error"}, Boxes(Sub() result = db.GetNextSeq("t06", "seq", "nosuch = 1")))
+        Assert.Equal(-1, result)
     End Sub
 
     <Fact>
@@ -139,6 +151,9 @@ Public Class mjDBBaseTests
         Assert.False(db.IsUniq("t07", "name", "it's", ""))
         Assert.False(db.IsUniq("t07", "name", "a", "seq = 1"))
         Assert.True(db.IsUniq("t07", "name", "a", "seq = 2"))
+        Dim result As Boolean = True
+        Assert.Equal({"GetRowCount Error"}, Boxes(Sub() result = db.IsUniq("t07", "name", "z", "nosuch = 1")))
+        Assert.False(result)
     End Sub
 
     <Fact>
@@ -152,6 +167,11 @@ Public Class mjDBBaseTests
         Assert.True(db.ValidateForeignKey("t08", "name", "ch%", True, showMsg:=False, isLikeOP:=True))
         Dim result As Boolean = True
         Assert.Single(Boxes(Sub() result = db.ValidateForeignKey("t08", "seq", "1", False, "orders")))
+        Assert.False(result)
+        db.CloseDB()
+        db.DBConn.ConnectionString = New MySqlConnectionStringBuilder(Conn) With {.Password = "wrong"}.ConnectionString
+        result = True
+        Assert.Equal({"DB Connect Error"}, Boxes(Sub() result = db.ValidateForeignKey("t08", "seq", "9", False, showMsg:=False)))
         Assert.False(result)
     End Sub
 
@@ -181,26 +201,36 @@ Public Class mjDBBaseTests
 
     <Fact>
     Public Sub Test10_KeepDbConn_AfterKill()
-        Dim oldID As Integer = db.GetConnectionID()
-        Dim killer As New Thread(
+        Dim KillSoon = Function(id As Integer) New Thread(
             Sub()
                 Thread.Sleep(1500)
                 Using k As New MySqlConnection(Conn)
                     k.Open()
                     Dim cmd As New MySqlCommand("KILL @id", k)
-                    cmd.Parameters.AddWithValue("@id", oldID)
+                    cmd.Parameters.AddWithValue("@id", id)
                     cmd.ExecuteNonQuery()
                 End Using
             End Sub)
+        Dim oldID As Integer = db.GetConnectionID()
+        Dim killer As Thread = KillSoon(oldID)
         killer.Start()
-        Assert.Empty(Boxes(Sub() db.ExecuteScalar("SELECT SLEEP(20)")))
+        Dim scalar As String = Nothing
+        Assert.Empty(Boxes(Sub() scalar = db.ExecuteScalar("SELECT SLEEP(20)")))
         killer.Join()
+        Assert.Equal("", scalar)
 
         Assert.True(db.IsDBOpened)
         Assert.Equal(2, opened.Count)
         Assert.Equal(oldID, opened(1).OldConnectionID)
         Assert.NotEqual(opened(1).OldConnectionID, opened(1).NewConnectionID)
         Assert.Equal("1", db.ExecuteScalar("SELECT 1"))
+
+        killer = KillSoon(db.GetConnectionID())
+        killer.Start()
+        Dim count As Integer = 0
+        Assert.Empty(Boxes(Sub() count = db.ExecuteNonQuery("DO SLEEP(20)")))
+        killer.Join()
+        Assert.Equal(-1, count)
     End Sub
 
     <Fact>
