@@ -78,8 +78,7 @@ Partial Public MustInherit Class mjDBBase
         Dim imageBytes As Byte() = br.ReadBytes(CInt(fs.Length))
         br.Close()
         fs.Close()
-        Dim image As Byte() = imageBytes
-        Dim parm As DbParameter = CreateDbParameter(id, image)
+        Dim parm As DbParameter = CreateDbParameter(id, imageBytes)
         parm.DbType = DbType.Binary
         Return parm
     End Function
